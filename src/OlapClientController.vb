@@ -28,11 +28,11 @@ Public Class OlapClientController
     Private serializer As JavaScriptSerializer = New JavaScriptSerializer()
     Private connectionString As String = "Data Source=http://bi.syncfusion.com/olap/msmdpump.dll; Initial Catalog=Adventure Works DW 2008 SE;"
     ''' <summary>
-    ''' Cuts the mapped path at the first "\api" to get the site root. For example,
-    ''' C:\site\api\OlapClient gives C:\site\database\ReportsTable.sdf. If "\api" is absent, the
-    ''' whole mapped path is used.
+    ''' Cuts the mapped path at the first "\api" or "/api" to get the site root. For example,
+    ''' C:\site\api\OlapClient gives C:\site\database\ReportsTable.sdf, and Mono's /site/api/OlapClient
+    ''' gives /site\database\ReportsTable.sdf. If neither is there, the whole mapped path is used.
     ''' </summary>
-    Private conStringforDB As String = "DataSource=" + HttpContext.Current.Server.MapPath(".").Split(New String() {"\api"}, StringSplitOptions.None)(0) + "\database\ReportsTable.sdf; Persist Security Info=False"
+    Private conStringforDB As String = "DataSource=" + HttpContext.Current.Server.MapPath(".").Split(New String() {"\api", "/api"}, StringSplitOptions.None)(0) + "\database\ReportsTable.sdf; Persist Security Info=False"
     Private reportTableName As String = "ReportsTable"
     ''' <summary>
     ''' Shared across all requests. InitializeClient overwrites it with the en-US LCID (1033), and

@@ -1,0 +1,1 @@
+<%@ Application Inherits="SyncfusionASPNETApplication40.Global_asax" %>
