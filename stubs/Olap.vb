@@ -173,7 +173,9 @@ Namespace Syncfusion.JavaScript.Olap
                 manager.SetCurrentReport(report)
                 response.Write(String.Join(vbTab, report.Name, report.CurrentCubeName, manager.GetMDXQuery()) & vbCrLf)
             Next
-            response.End()
+            ' Sent now; what Web API writes after an action that returns nothing is held back.
+            response.Flush()
+            response.SuppressContent = True
         End Sub
     End Class
 
