@@ -46,7 +46,7 @@ Public Class Site
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Server.Kill(True)
+        Process.Start("kill", Server.Id.ToString()).WaitForExit()
         Server.WaitForExit()
         Copy.Delete(True)
     End Sub
