@@ -242,13 +242,16 @@ Public Class OlapClientController
         ' Open a DB connection
         Dim con = connection
         con.Open()
-        ' Create a command object to save the serialized reports to table. 
-        Dim command = New SqlCeCommand("insert into ReportsTable Values(@ReportName,@Reports)", con)
-        command.Parameters.Add("@ReportName", jsonResult("reportName").ToString())
-        command.Parameters.Add("@Reports", Utils.GetReportStream(jsonResult("clientReports").ToString()).ToArray())
-        command.ExecuteNonQuery()
-        ' Close the database connection.
-        con.Close()
+        Try
+            ' Create a command object to save the serialized reports to table. 
+            Dim command = New SqlCeCommand("insert into ReportsTable Values(@ReportName,@Reports)", con)
+            command.Parameters.Add("@ReportName", jsonResult("reportName").ToString())
+            command.Parameters.Add("@Reports", Utils.GetReportStream(jsonResult("clientReports").ToString()).ToArray())
+            command.ExecuteNonQuery()
+        Finally
+            ' Close the database connection, also when the insert throws.
+            con.Close()
+        End Try
 
         ' The client receives no payload confirming the save.
         Return Nothing
@@ -279,7 +282,7 @@ Public Class OlapClientController
         Dim reportString As String = ""
         For Each row As DataRow In GetDataTable().Rows
             ' The first row whose name matches exactly, case-sensitive, is used. If no row
-            ' matches, reportString stays empty.
+            ' matches, reportString stays empty and the client is answered 404 Not Found.
             If (TryCast(row.ItemArray(0), String)).Equals(jsonResult("reportName").ToString()) Then
                 ' Turns the stored bytes back into the serialized report string that
                 ' DeserializedReports expects.
@@ -287,6 +290,7 @@ Public Class OlapClientController
                 Exit For
             End If
         Next row
+        If reportString = "" Then Throw New HttpResponseException(Net.HttpStatusCode.NotFound)
         ' Deserialize the loaded report and assign it as a Clientreports to olapDatamanager.Reports. 
         olapDataManager.Reports = olapClientHelper.DeserializedReports(reportString)
         ' Assign the first report of olapDatamanager.Reports as current report. 
@@ -308,9 +312,12 @@ Public Class OlapClientController
         Dim con = connection
         con.Open()
         Dim ds As New DataSet()
-        Dim adapter As New SqlCeDataAdapter("Select * from ReportsTable", con)
-        adapter.Fill(ds)
-        con.Close()
+        Try
+            Dim adapter As New SqlCeDataAdapter("Select * from ReportsTable", con)
+            adapter.Fill(ds)
+        Finally
+            con.Close()
+        End Try
         Return ds.Tables(0)
     End Function
 
