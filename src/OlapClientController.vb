@@ -336,7 +336,7 @@ Public Class OlapClientController
 
     <ActionName("GetMDXQuery")>
     <HttpPost>
-    Public Function GetMDXQuery(ByVal jsonResult As Dictionary(Of String, Object)) As [String]
+    Public Function GetMDXQuery(ByVal jsonResult As Dictionary(Of String, Object)) As String
         Dim olapDataManager As OlapDataManager = New OlapDataManager(connectionString)
         olapDataManager.SetCurrentReport(Utils.DeserializeOlapReport(jsonResult("olapReport").ToString()))
         ' Only the current report is needed to build the query; client reports are not read.
