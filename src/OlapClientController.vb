@@ -364,14 +364,14 @@ Public Class OlapClientController
         report.Name = "Default Report"
         ' Must name a cube in the catalog given by connectionString.
         report.CurrentCubeName = "Adventure Works"
-        Dim Country As New MeasureElements()
-        Country.Elements.Add(New MeasureElement() With {.UniqueName = "[Measures].[Customer Count]"})
+        Dim measures As New MeasureElements()
+        measures.Elements.Add(New MeasureElement() With {.UniqueName = "[Measures].[Customer Count]"})
 
         Dim dates = New DimensionElement With {.Name = "Date"}
 
         dates.AddLevel("Fiscal", "Fiscal Year")
         report.SeriesElements.Add(dates)
-        report.CategoricalElements.Add(Country)
+        report.CategoricalElements.Add(measures)
         Return report
     End Function
 End Class
