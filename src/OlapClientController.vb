@@ -240,17 +240,16 @@ Public Class OlapClientController
         Dim connection As New SqlCeConnection()
         connection.ConnectionString = conStringforDB
         ' Open a DB connection
-        Dim con = connection
-        con.Open()
+        connection.Open()
         Try
             ' Create a command object to save the serialized reports to table. 
-            Dim command = New SqlCeCommand("insert into ReportsTable Values(@ReportName,@Reports)", con)
+            Dim command = New SqlCeCommand("insert into ReportsTable Values(@ReportName,@Reports)", connection)
             command.Parameters.Add("@ReportName", jsonResult("reportName").ToString())
             command.Parameters.Add("@Reports", Utils.GetReportStream(jsonResult("clientReports").ToString()).ToArray())
             command.ExecuteNonQuery()
         Finally
             ' Close the database connection, also when the insert throws.
-            con.Close()
+            connection.Close()
         End Try
 
         ' The client receives no payload confirming the save.
@@ -309,14 +308,13 @@ Public Class OlapClientController
         Dim connection As New SqlCeConnection()
         connection.ConnectionString = conStringforDB
         ' Open a DB connection
-        Dim con = connection
-        con.Open()
+        connection.Open()
         Dim ds As New DataSet()
         Try
-            Dim adapter As New SqlCeDataAdapter("Select * from ReportsTable", con)
+            Dim adapter As New SqlCeDataAdapter("Select * from ReportsTable", connection)
             adapter.Fill(ds)
         Finally
-            con.Close()
+            connection.Close()
         End Try
         Return ds.Tables(0)
     End Function
